@@ -88,12 +88,17 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub TraceEndsAtTheDestination()
+    Sub TraceEndsAtTheDestinationAndNamesHopsWhenSet()
         Ui.Run(Sub()
                    MyMain.TraceHost.Text = "127.0.0.1"
                    Press(MyMain.tabTrace, MyMain.traceButton)
                    Assert.Equal(1, MyMain.TraceWindow.Items.Count)
                    Assert.Matches("^\[01\] 127\.0\.0\.1 +\d+ms$", MyMain.TraceWindow.Items(0))
+
+                   ' With the setting on, the hop's name from /etc/hosts comes too.
+                   MyMain.settings_trace_dns.Checked = True
+                   Press(MyMain.tabTrace, MyMain.traceButton)
+                   Assert.Matches("^\[01\] 127\.0\.0\.1 localhost \d+ms$", MyMain.TraceWindow.Items(0))
                End Sub)
     End Sub
 
