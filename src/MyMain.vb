@@ -46,11 +46,8 @@ Class MyMain
         Dim host As String
 
         MyPing.PackageCreate()
-        host = MyTools.GetHostIP("Single")
-        If host = Nothing Then
-            MyTools.Msga("Unable to resolve " & DestinationHost.Text)
-            Return
-        End If
+        host = Resolve("Single", DestinationHost)
+        If host = Nothing Then Return
 
         SendedPackages = 0
         RecievedPackages = 0
@@ -67,6 +64,12 @@ Class MyMain
 
     End Sub
 
+    ' The address of the host in the sender's box, or Nothing, with a message, when it does not resolve.
+    Private Function Resolve(ByVal sender As String, ByVal hostBox As TextBox) As String
+        Resolve = MyTools.GetHostIP(sender)
+        If Resolve = Nothing Then MyTools.Msga("Unable to resolve " & hostBox.Text)
+    End Function
+
     Private Function ReplyText(ByVal reply As MyPing.ICMP_ECHO_REPLY) As String
         If reply.Status <> MyPing.ICMPStatusEnum.Success Then Return MyPing.GetMessage(reply.Status)
         Return String.Format("Reply from {0}: bytes={1} time={2}ms TTL={3}", MyTools.ToIPAddress(reply.Address), _
@@ -77,14 +80,11 @@ Class MyMain
     Private Sub traceButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles traceButton.Click
 
         Dim reply As New MyPing.ICMP_ECHO_REPLY
-        Dim destination As String = MyTools.GetHostIP("Trace")
+        Dim destination As String = Resolve("Trace", TraceHost)
         Dim hop As IPAddress
         Dim line As String
 
-        If destination = Nothing Then
-            MyTools.Msga("Unable to resolve " & TraceHost.Text)
-            Return
-        End If
+        If destination = Nothing Then Return
 
         MyPing.PackageCreate()
         For ttl As Integer = 1 To 30
@@ -116,11 +116,8 @@ Class MyMain
             Return
         End If
 
-        host = MyTools.GetHostIP("Follow")
-        If host = Nothing Then
-            MyTools.Msga("Unable to resolve " & FollowIP.Text)
-            Return
-        End If
+        host = Resolve("Follow", FollowIP)
+        If host = Nothing Then Return
 
         MyPing.PackageCreate()
         followAddress = IPAddress.Parse(host)
