@@ -236,8 +236,9 @@ Class MyPing
         lngReply = IcmpSendEcho2(hndICMP, lngPingEventHandle, 0, 0, intIP, MyMain.sData, _
             MyMain.sData.Length(), MyMain.oICMPOptions, ICMPReply, Marshal.SizeOf(ICMPReply), Convert.ToInt32(MyMain.settings_ping_timeout.Value))
 
-        ' Close the handle
+        ' Close the handles
         IcmpCloseHandle(hndICMP)
+        CloseHandle(lngPingEventHandle)
 
         ' Return the status code
         Return lngReply
@@ -296,16 +297,18 @@ Class MyPing
         ByVal pMacAddr() As Byte, ByRef PhyAddrLen As Integer) As Integer
 
     ''' <summary>
-    ''' SendIcmp passes a SECURITY_ATTRIBUTES value, so its call binds to this overload. The name is
-    ''' marshaled as a BStr.
+    ''' SendIcmp passes a SECURITY_ATTRIBUTES, so its call binds to this overload, which hands it on by
+    ''' pointer. The name is marshaled as a BStr.
     ''' </summary>
-    Private Declare Function CreateEvent Lib "coredll.dll" (ByVal lpEventAttributes As SECURITY_ATTRIBUTES, _
+    Private Declare Function CreateEvent Lib "coredll.dll" (ByRef lpEventAttributes As SECURITY_ATTRIBUTES, _
         <[In]()> <MarshalAs(UnmanagedType.Bool)> ByVal bManualReset As Boolean, _
         <[In]()> <MarshalAs(UnmanagedType.Bool)> ByVal bIntialState As Boolean, _
         <[In]()> <MarshalAs(UnmanagedType.BStr)> ByVal lpName As String) As IntPtr
 
     Private Declare Function CreateEvent Lib "coredll.dll" (ByVal lpEventAttributes As Long, _
     ByVal bManualReset As Long, ByVal bInitialState As Long, ByVal lpName As String) As Long
+
+    Private Declare Function CloseHandle Lib "coredll.dll" (ByVal hObject As IntPtr) As Boolean
 
     ' END--------------------------------------------------------------------------------------------
 

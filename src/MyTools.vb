@@ -52,6 +52,7 @@ Class MyTools
             stream = httpWResp.GetResponseStream()
             reader = New StreamReader(stream)
             contents = reader.ReadToEnd
+            httpWResp.Close()
             Return contents
         Catch ex As Exception
             Return "Unable to connect"
@@ -155,7 +156,7 @@ Class MyTools
 
     Public Shared Function Sequence(ByVal seq As Integer) As String
         ' Pads to two digits, e.g. 7 gives "[07] ". 123 stays "[123] ".
-        Return "[" & Replace(RSet(seq.ToString, 2), " ", "0") & "] "
+        Return "[" & seq.ToString("00") & "] "
     End Function
 
     Public Shared Sub Msga(ByVal txt As String)

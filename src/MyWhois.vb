@@ -6,7 +6,7 @@ Imports System.Text
 Class MyWhois
 
     ''' <summary>
-    ''' Returns the server's full reply as ASCII text. It returns "" when the connection or the
+    ''' Returns the server's reply as ASCII text, up to a failed read. It returns "" when the connection or the
     ''' first read fails.
     ''' </summary>
     Public Shared Function WhoIsQuery(ByVal domain As String, ByVal server As String) As String
@@ -49,6 +49,7 @@ Class MyWhois
                 read = netStream.Read(readResponse, 0, Receiver.ReceiveBufferSize)
             Catch ex As Exception
                 MyTools.Msga("Server not found")
+                Receiver.Close()
                 Return results
             End Try
 
@@ -58,8 +59,12 @@ Class MyWhois
                 'Append the message to the results string.
                 results &= Encoding.ASCII.GetString(readResponse, 0, read)
 
-                'Read is called again to check if read = 0 before exiting.
-                read = netStream.Read(readResponse, 0, Receiver.ReceiveBufferSize)
+                'Read is called again to check if read = 0 before exiting. A failed read ends the reply.
+                Try
+                    read = netStream.Read(readResponse, 0, Receiver.ReceiveBufferSize)
+                Catch ex As Exception
+                    read = 0
+                End Try
 
             Loop
         Else

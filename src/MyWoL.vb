@@ -88,6 +88,7 @@ Class MyWoL
         Next
 
         SubmitWOLPacket(clint, wolpacket)
+        clint.Close()
         ' This message always shows, whatever the notify setting.
         MsgBox("SUCCESSFully done!!")
     End Sub

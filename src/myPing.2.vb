@@ -103,6 +103,9 @@ Public Class myPing
     As IntPtr
     End Function
 
+    <DllImport("coredll.dll", SetLastError:=True, ExactSpelling:=True)> Public Shared Function CloseHandle(ByVal hObject As IntPtr) As Boolean
+    End Function
+
 #End Region
 
 
@@ -228,6 +231,7 @@ Public Class myPing
         ReplyStatus = IcmpSendEcho2(icmpHandle, IcmpEvent, Nothing, Nothing, IPAddress, myMain.sData, myMain.sData.Length, myMain.oICMPOptions, ICMPReply, Marshal.SizeOf(ICMPReply), Convert.ToInt32(myMain.settings_ping_timeout.Value))
         ' A fresh handle is opened for every call.
         IcmpCloseHandle(icmpHandle)   ' Close the ICMP handle to prevent resource leak
+        CloseHandle(New IntPtr(IcmpEvent))
 
         Return ReplyStatus
     End Function

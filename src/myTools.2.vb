@@ -133,8 +133,8 @@ Public Class myTools
 #Region "-=[ Add sequence to string with leading Zeros ]=-"
 
     Public Shared Function Sequence(ByVal seq As Integer) As String
-        ' 5 gives "[05] ". RSet keeps only the leftmost two characters, so 123 gives "[12] ".
-        Return "[" & Replace(RSet(seq.ToString, 2), " ", "0") & "] "
+        ' 5 gives "[05] ", and 123 gives "[123] ".
+        Return "[" & seq.ToString("00") & "] "
     End Function
 
 #End Region

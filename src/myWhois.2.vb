@@ -7,7 +7,7 @@ Imports System.Net.Sockets
 Public Class myWhois
 
     ''' <summary>
-    ''' Sends the domain plus CRLF to port 43 and reads until the server closes. It returns "" when
+    ''' Sends the domain plus CRLF to port 43 and reads until the server closes or a read fails. It returns "" when
     ''' the connection or the first read fails.
     ''' </summary>
     Public Shared Function WhoIsQuery(ByVal domain As String, ByVal server As String) As String
@@ -40,13 +40,19 @@ Public Class myWhois
                 nBytesRead = netStream.Read(dataInBuffer, 0, client.ReceiveBufferSize)
             Catch ex As Exception
                 myTools.Msga("Server not found")
+                client.Close()
                 Return sAnswer
             End Try
 
             Do While nBytesRead <> 0
                 ' ASCII decoding turns bytes above 127 into "?".
                 sAnswer &= System.Text.Encoding.ASCII.GetString(dataInBuffer, 0, nBytesRead)
-                nBytesRead = netStream.Read(dataInBuffer, 0, client.ReceiveBufferSize)
+                ' A failed read ends the reply.
+                Try
+                    nBytesRead = netStream.Read(dataInBuffer, 0, client.ReceiveBufferSize)
+                Catch ex As Exception
+                    nBytesRead = 0
+                End Try
             Loop
 
         ElseIf Not netStream.CanWrite Then

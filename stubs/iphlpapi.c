@@ -1,5 +1,5 @@
 /* Stand-in for the Windows DLLs iphlpapi.dll (IcmpCreateFile, IcmpCloseHandle, IcmpSendEcho2,
- * SendARP) and coredll.dll (CreateEvent) that src/MyPing.vb declares. Built twice, as
+ * SendARP) and coredll.dll (CreateEvent, CloseHandle) that src/MyPing.vb declares. Built twice, as
  * libiphlpapi.so and libcoredll.so beside PingBox2.exe, where Mono finds them by name.
  * ICMP goes over a raw socket (root); SendARP reads the kernel's neighbour table. */
 #include <arpa/inet.h>
@@ -11,6 +11,7 @@
 #include <stdint.h>
 #include <stdio.h>
 #include <string.h>
+#include <sys/eventfd.h>
 #include <sys/socket.h>
 #include <sys/time.h>
 #include <unistd.h>
@@ -150,9 +151,14 @@ int SendARP(uint32_t destination, uint32_t source, uint8_t *mac, int32_t *length
     return 0;
 }
 
-intptr_t CreateEvent(SECURITY_ATTRIBUTES attributes, int manualReset, int initialState, void *name)
+intptr_t CreateEvent(const SECURITY_ATTRIBUTES *attributes, int manualReset, int initialState, void *name)
 {
-    /* IcmpSendEcho2 answers synchronously, so nothing waits on the event. */
-    static int32_t events;
-    return ++events;
+    /* An eventfd holds the event; IcmpSendEcho2 answers synchronously, so nothing waits on it. */
+    int fd = eventfd(initialState != 0, 0);
+    return fd < 0 ? 0 : fd;
+}
+
+int CloseHandle(intptr_t handle)
+{
+    return close((int)handle) == 0;
 }

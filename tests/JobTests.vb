@@ -31,9 +31,12 @@ Public Class JobTests
                    MyMain.menuConnect.PerformClick()
                    Assert.Equal("Disconnect", MyMain.menuConnect.Text)
                    Assert.StartsWith("GET http://wap.google.com/ ", request.Result)
-                   Listen(WebPort, "HTTP/1.0 200 OK" & vbCrLf & vbCrLf & "127.0.0.1")
-                   MyMain.menuExternalIP.PerformClick()
-                   Assert.Equal("127.0.0.1", Messages.Last())
+                   ' More times than the two connections that a proxy allows at once.
+                   For Each press As Integer In {1, 2, 3}
+                       Listen(WebPort, "HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 9" & vbCrLf & vbCrLf & "127.0.0.1")
+                       MyMain.menuExternalIP.PerformClick()
+                   Next
+                   Assert.Equal({"127.0.0.1", "127.0.0.1", "127.0.0.1"}, Messages.Skip(2))
                End Sub)
     End Sub
 
@@ -42,7 +45,10 @@ Public Class JobTests
         Ui.Run(Sub()
                    MyMain.settings_ping_size.Value = 48
                    MyMain.DestinationHost.Text = "127.0.0.1"
+                   Dim events As Func(Of Integer) = Function() IO.Directory.GetFiles("/proc/self/fdinfo").Count(Function(info) IO.File.Exists(info) AndAlso IO.File.ReadAllText(info).Contains("eventfd-count"))
+                   Dim open As Integer = events()
                    Press(MyMain.tabPing, MyMain.pingButton)
+                   Assert.Equal(open, events())
                    Dim lines As String() = MyMain.PingWindow.Items.Cast(Of String)().ToArray()
                    Assert.Equal("Ping statistics for 127.0.0.1:", lines(0))
                    Assert.Equal("Sent=4, Received=4, Lost=0/0%", lines(1))
