@@ -22,7 +22,6 @@ typedef struct {
     uint32_t Address; int32_t Status, RoundTripTime; int16_t DataSize, Reserved; void *DataPtr;
     ICMP_OPTIONS Options; char Data[250];
 } ICMP_ECHO_REPLY;
-typedef struct { int64_t nLength, lpSecurityDescriptor, bInheritHandle; } SECURITY_ATTRIBUTES;
 
 enum { IP_SUCCESS = 0, IP_DEST_NET_UNREACHABLE = 11002, IP_REQ_TIMED_OUT = 11010,
        IP_TTL_EXPIRED_TRANSIT = 11013, IP_GENERAL_FAILURE = 11050 };
@@ -151,7 +150,7 @@ int SendARP(uint32_t destination, uint32_t source, uint8_t *mac, int32_t *length
     return 0;
 }
 
-intptr_t CreateEvent(const SECURITY_ATTRIBUTES *attributes, int manualReset, int initialState, void *name)
+intptr_t CreateEvent(const void *attributes, int manualReset, int initialState, void *name)
 {
     /* An eventfd holds the event; IcmpSendEcho2 answers synchronously, so nothing waits on it. */
     int fd = eventfd(initialState != 0, 0);
