@@ -15,7 +15,7 @@ Class MyWoL
 
     End Function
 
-    Public Shared Sub WakeUpConect(ByVal client As UdpClient)
+    Public Shared Sub WakeUpConnect(ByVal client As UdpClient)
 
         ' Sends to the limited broadcast address on UDP port 40000.
         client.Connect(IPAddress.Broadcast, 40000)
@@ -47,17 +47,15 @@ Class MyWoL
         macNumber(4) = MacConvert(mac5)
         macNumber(5) = MacConvert(mac6)
 
-        Dim mac As Byte() = macNumber
-
-        WakeUp(mac)
+        WakeUp(macNumber)
 
     End Sub
 
-    Public Shared Function MacConvert(ByVal MacToConvert) As Long
+    Public Shared Function MacConvert(ByVal MacToConvert As String) As Long
 
         ' Each part is parsed as hexadecimal, e.g. "FF" gives 255. A value above 255 cannot be
         ' stored in the byte array and raises an overflow. Text that is not hex throws.
-        Return Convert.ToInt64(CStr(MacToConvert), 16)
+        Return Convert.ToInt64(MacToConvert, 16)
 
     End Function
 
@@ -70,8 +68,8 @@ Class MyWoL
 
     Public Shared Sub WakeUp(ByVal mac As Byte())
 
-        Dim clint As New UdpClient()
-        WakeUpConect(clint)
+        Dim client As New UdpClient()
+        WakeUpConnect(client)
 
         Dim wolpacket As Byte() = GetPacket()
 
@@ -79,16 +77,15 @@ Class MyWoL
             CreatePacketHeader(wolpacket, Offset)
         Next
 
-        For Offset As Integer = 1 To 16
-            Dim Offset2 As Integer
-            For Offset2 = 0 To 5
-                WakeUpPacketBuild(mac, wolpacket, Offset, Offset2)
+        For Copy As Integer = 1 To 16
+            Dim MacIndex As Integer
+            For MacIndex = 0 To 5
+                WakeUpPacketBuild(mac, wolpacket, Copy, MacIndex)
             Next
-            Offset2 = 0
         Next
 
-        SubmitWOLPacket(clint, wolpacket)
-        clint.Close()
+        SubmitWOLPacket(client, wolpacket)
+        client.Close()
         ' This message always shows, whatever the notify setting.
         MsgBox("SUCCESSFully done!!")
     End Sub
