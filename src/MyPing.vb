@@ -207,7 +207,7 @@ Class MyPing
         Dim objSecurity As SECURITY_ATTRIBUTES
 
         ' Three 64-bit Longs give 24.
-        objSecurity.nLength = System.Runtime.InteropServices.Marshal.SizeOf(objSecurity) ' Marshal is in Interop.Services
+        objSecurity.nLength = Marshal.SizeOf(objSecurity)
         objSecurity.lpSecurityDescriptor = 0
         objSecurity.bInheritHandle = 0
         ' Call function
@@ -256,26 +256,26 @@ Class MyPing
         Dim pingLoss As Integer
         Dim pingSum As Integer
         Dim pingLostPercent As Integer
-        Dim pingARRAY
+        Dim pingTime As Integer
 
         If TimeArrayCount > 0 Then
             ' Min and max start at the Int32 extremes so the first sample replaces both.
-            pingMin = 2147483647
-            pingMax = -2147483648
+            pingMin = Integer.MaxValue
+            pingMax = Integer.MinValue
             pingAvg = 0
             pingLostPercent = 0
             pingSum = 0
             pingLoss = 0
 
-            For Each pingARRAY In MyMain.TimeArray
-                pingSum += pingARRAY
-                pingMin = Math.Min(pingMin, Val(pingARRAY))
-                pingMax = Math.Max(pingMax, Val(pingARRAY))
+            For Each pingTime In MyMain.TimeArray
+                pingSum += pingTime
+                pingMin = Math.Min(pingMin, pingTime)
+                pingMax = Math.Max(pingMax, pingTime)
             Next
 
             ' CInt rounds halves to even, e.g. a sum of 250 over 4 gives 62.5, which becomes 62.
             pingAvg = CInt(pingSum / TimeArrayCount)
-            pingLoss = CInt(MyMain.SendedPackages - MyMain.RecievedPackages)
+            pingLoss = MyMain.SendedPackages - MyMain.RecievedPackages
             ' Example: 10 sent and 7 received gives a loss of 3, which is 30%.
             pingLostPercent = CInt((pingLoss * 100) / MyMain.SendedPackages)
 
@@ -302,7 +302,7 @@ Class MyPing
     ''' </summary>
     Private Declare Function CreateEvent Lib "coredll.dll" (ByRef lpEventAttributes As SECURITY_ATTRIBUTES, _
         <[In]()> <MarshalAs(UnmanagedType.Bool)> ByVal bManualReset As Boolean, _
-        <[In]()> <MarshalAs(UnmanagedType.Bool)> ByVal bIntialState As Boolean, _
+        <[In]()> <MarshalAs(UnmanagedType.Bool)> ByVal bInitialState As Boolean, _
         <[In]()> <MarshalAs(UnmanagedType.BStr)> ByVal lpName As String) As IntPtr
 
     Private Declare Function CreateEvent Lib "coredll.dll" (ByVal lpEventAttributes As Long, _
