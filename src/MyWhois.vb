@@ -14,7 +14,7 @@ Class MyWhois
         Dim results As String = ""
 
         ' Create the TcpClient.
-        Dim Receiver As New TcpClient()
+        Dim client As New TcpClient()
 
         ' Optionally runs the silent connection probe first.
         If MyMain.settings_whois_connect.Checked Then MyTools.Connection("Silent")
@@ -22,14 +22,14 @@ Class MyWhois
         ' Connect to the whois server on port 43.
         Try
             ' Port 43 is the whois port. The query is the domain name followed by CRLF.
-            Receiver.Connect(server, 43)
+            client.Connect(server, 43)
         Catch ex As Exception
             MyTools.Msga("Server not found")
             Return results
         End Try
 
         'Instantiate the NetworkStream.
-        netStream = Receiver.GetStream()
+        netStream = client.GetStream()
 
         ' Check if the stream can be read and written to.
         If netStream.CanWrite And netStream.CanRead Then
@@ -42,14 +42,14 @@ Class MyWhois
             netStream.Write(cmd, 0, cmd.Length)
 
             'Define the byte array large enough to hold the bufferSize.
-            Dim readResponse(Receiver.ReceiveBufferSize) As [Byte]
+            Dim readResponse(client.ReceiveBufferSize) As [Byte]
 
             ' Read the NetworkStream into the ReadResponse byte array.
             Try
-                read = netStream.Read(readResponse, 0, Receiver.ReceiveBufferSize)
+                read = netStream.Read(readResponse, 0, client.ReceiveBufferSize)
             Catch ex As Exception
                 MyTools.Msga("Server not found")
-                Receiver.Close()
+                client.Close()
                 Return results
             End Try
 
@@ -61,7 +61,7 @@ Class MyWhois
 
                 'Read is called again to check if read = 0 before exiting. A failed read ends the reply.
                 Try
-                    read = netStream.Read(readResponse, 0, Receiver.ReceiveBufferSize)
+                    read = netStream.Read(readResponse, 0, client.ReceiveBufferSize)
                 Catch ex As Exception
                     read = 0
                 End Try
@@ -78,7 +78,7 @@ Class MyWhois
         End If
 
         ' Close everything.
-        Receiver.Close()
+        client.Close()
 
         Return results
 
