@@ -23,8 +23,8 @@ typedef struct {
     ICMP_OPTIONS Options; char Data[250];
 } ICMP_ECHO_REPLY;
 
-enum { IP_SUCCESS = 0, IP_DEST_NET_UNREACHABLE = 11002, IP_REQ_TIMED_OUT = 11010,
-       IP_TTL_EXPIRED_TRANSIT = 11013, IP_GENERAL_FAILURE = 11050 };
+enum { IP_SUCCESS = 0, IP_DEST_NET_UNREACHABLE = 11002, IP_DEST_HOST_UNREACHABLE = 11003,
+       IP_REQ_TIMED_OUT = 11010, IP_TTL_EXPIRED_TRANSIT = 11013, IP_GENERAL_FAILURE = 11050 };
 
 static uint16_t sequence;
 
@@ -77,7 +77,7 @@ int IcmpSendEcho2(intptr_t handle, int32_t event, int32_t apcRoutine, int32_t ap
     setsockopt(fd, IPPROTO_IP, IP_TTL, &ttl, sizeof ttl);
     if (sendto(fd, packet, size, 0, (struct sockaddr *)&to, sizeof to) < 0) {
         reply->Status = errno == ENETUNREACH ? IP_DEST_NET_UNREACHABLE
-                      : errno == EHOSTUNREACH ? IP_DEST_NET_UNREACHABLE + 1 : IP_GENERAL_FAILURE;
+                      : errno == EHOSTUNREACH ? IP_DEST_HOST_UNREACHABLE : IP_GENERAL_FAILURE;
         return 0;
     }
 
